@@ -330,14 +330,14 @@ namespace GARTENIA
                         Ret = Read_CompanyCard();
                     }
                     break;
-                case 8:
+                case 3:
                     sMeldung = "Controlcard";
                     if (b2G)
                     {
                         if (RBGen1.Checked)
                         {
                             iSigType = 1;
-                            Ret = Read_CompanyCard();
+                            Ret = Read_ControlCard();
                         }
 
                         if (RBGen2.Checked)
@@ -349,7 +349,7 @@ namespace GARTENIA
                         if (RBGen1_2.Checked)
                         {
                             iSigType = 1;
-                            Ret = Read_CompanyCard();
+                            Ret = Read_ControlCard();
                             Thread.Sleep(500);
                             iSigType = 2;
                             Ret = Read_ControlCard2G();

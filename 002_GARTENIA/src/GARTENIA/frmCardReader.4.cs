@@ -3,17 +3,9 @@ using System.IO;
 using System.Windows.Forms;
 using System.Management;
 
-using GARTENIA.Common.Version;
-using GARTENIA.CardReader.EGK;
-using GARTENIA.CardReader.SmartCards;
-using GARTENIA.CardReader.SmartCards.Analyzer;
-using GARTENIA.CardReader.SLE;
 using GARTENIA;
 
 
-using tachosys = GARTENIA.Tacho.Bridge.System;
-using tachodigital = GARTENIA.Tacho.Bridge.Digital;
-using GARTENIA.Interop.Garbage;
 
 namespace GARTENIA
 {

@@ -739,6 +739,8 @@ namespace GARTENIA
                     }
                 }
 
+                sFirmName = "UnkownControlCard";
+                sDDDFile = sWorkPath + "\\C_" + sFirmName + "_" + DTStart.ToString("yyyy-MM-dd_HH-mm-ss") + ".ddd";
                 a = 1;
             }
 

@@ -1,5 +1,3 @@
-using GARTENIA.Tacho.Common;
-using GARTENIA.Tacho.Digital;
 using GS.PCSC;
 using GS.SCard;
 using GS.SCard.Const;

@@ -8,8 +8,6 @@ using System.Security.Cryptography.X509Certificates;
 
 
 using GARTENIA.Interop.Wrapper;
-using GARTENIA.Wrapper;
-using GSCSPCSC;
 
 namespace GARTENIA
 {
@@ -309,6 +307,8 @@ namespace GARTENIA
             }
 
 
+                  sFirmName = "CompanyCard";
+                  sDDDFile = sWorkPath + "\\C_" + sFirmName + "_" + DTStart.ToString("yyyy-MM-dd_HH-mm-ss") + ".ddd";
                   intRetC = 1;
               }
               return intRetC;
