@@ -15,8 +15,6 @@ namespace GARTENIA
         [STAThread]
         static void Main(string[] args)
         {
-            Application.EnableVisualStyles();
-            Application.SetCompatibleTextRenderingDefault(false);
             goGarbagePrivderEx = new GarbageProviderEx();
             string sMeldung = "";
             if (goGarbagePrivderEx.TestCardReaderLicence(ref sMeldung) == GarbageProviderEx.enuProgType.ptNothing)
