@@ -94,7 +94,7 @@ namespace GARTENIA.Tests
                 Record(0x0501, 2, AppId(3, 5)), Record(0x0520, 2, Identification(211, "Kontrollbehoerde")),
                 Record(0x050C, 2, Data(200, 5)), Record(0x050C, 3, Data(64, 6)));
             string dir = NewDir();
-            frmCardReader form = Read(image, dir);
+            Read(image, dir);
 
             Assert.DoesNotContain("CompanyCard", string.Join("\n", Files(dir)));
             Assert.Equal(image, File.ReadAllBytes(Directory.GetFiles(dir, "C_UnkownControlCard_*.ddd").Single()));
