@@ -71,6 +71,22 @@ namespace GARTENIA.Tests
         }
 
         [Fact]
+        public void WorkshopCardGen2_ReadAsGen2Alone_NamesFirmAndHolderAndReadsWholeFiles()
+        {
+            byte[] gen2 = Join(Record(0x0501, 2, AppId(2, 17)), Record(0x0501, 3, Data(64, 3)),
+                Record(0x0520, 2, Identification(211, "Werkstatt", "Hauptstr 1", "Schmidt", "Anna")), Record(0x0520, 3, Data(64, 4)),
+                Record(0x0524, 2, Data(362, 5)), Record(0x0524, 3, Data(64, 6)));
+            string dir = NewDir();
+            UseCard(Join(CardLevel, Record(0x0006, 2, Data(3, 9)), Record(0x0501, 0, AppId(2, 11)), gen2));
+            frmCardReader form = Open(dir);
+            ((RadioButton)form.Controls.Find("RBGen2", true)[0]).Checked = true;
+            form.RunThread();
+
+            Assert.Equal(Join(CardLevel, Record(0x0006, 2, Data(3, 9)), gen2),
+                File.ReadAllBytes(Directory.GetFiles(dir, "WC_Werkstatt_Schmidt_Anna_*.ddd").Single()));
+        }
+
+        [Fact]
         public void CompanyCardGen2_ReadAsGen2Alone_SavesOnlyGeneration2()
         {
             byte[] gen2 = Join(Record(0x0501, 2, AppId(4, 5)), Record(0x0501, 3, Data(64, 3)),
@@ -152,8 +168,8 @@ namespace GARTENIA.Tests
             byte[] activity = Data(500, 7);
             form.ReadDriverActivity();
             Assert.Equal(activity.Take(484), form.CardDataList.Last().pByteBuffer.Take(484));
-            form.SelReadDriverBig("Driver_Activity_Data", "0504", 0, 480, 240, ref sMeldung);
-            Assert.Equal(activity.Take(480), form.CardDataList.Last().pByteBuffer);
+            form.SelReadDriverBig("Driver_Activity_Data", "0504", 100, 350, 120, ref sMeldung);
+            Assert.Equal(activity.Skip(100).Take(350), form.CardDataList.Last().pByteBuffer.Take(350));
         }
 
         [Fact]

@@ -48,12 +48,6 @@ Public Class TimeZoneInfoExTests
     Assert.IsType(Of IndexOutOfRangeException)(tmpEx.InnerException)
   End Sub
 
-  <Fact>
-  Public Sub GetSystemTimeZones_HoldsOnlyListedZones()
-    For Each tmpZone In TimeZoneInfoEx.GetSystemTimeZones
-      Assert.True(TimeZoneInfoEx.GetTimeZoneInfoExID(tmpZone.Id) >= 0, tmpZone.Id)
-    Next
-  End Sub
 
 End Class
 

@@ -214,7 +214,7 @@ namespace GARTENIA
                     strListDebug.Insert(0, "Sel NOT IO " + ssFile + " C:" + ssPath + " H:" + sFile);
                 if (d > 0)
                 {
-                    i_LenAnswer = 143;
+                    i_LenAnswer = 211;
                     d = ReadDriverFile(ssFile, ssPath, i_LenAnswer, ref sPath);
                     MemSetBuffer(ref a_bHash, 0, 300);
                     i_LenHash = 300;
@@ -227,9 +227,13 @@ namespace GARTENIA
                         sHolderFirstName = "";
                         for (i1 = 66; i1 < (0 + 101); i1++)
                             sTemp = sTemp + (char)(stLastCard.pByteBuffer[i1]);
+                        sFirmName = sTemp.TrimStart().TrimEnd();
+                        sTemp = "";
+                        for (i1 = 138; i1 < (0 + 173); i1++)
+                            sTemp = sTemp + (char)(stLastCard.pByteBuffer[i1]);
                         sHolderSurName = sTemp.TrimStart().TrimEnd();
                         sTemp = "";
-                        for (i2 = 102; i2 < (0 + 137); i2++)
+                        for (i2 = 174; i2 < (0 + 209); i2++)
                             sTemp = sTemp + (char)(stLastCard.pByteBuffer[i2]);
                         sHolderFirstName = sTemp.TrimStart().TrimEnd();
                         strListUser.Insert(0, "Drivercard Nutzer:" + sHolderFirstName + " " + sHolderSurName);
@@ -405,8 +409,8 @@ namespace GARTENIA
                 //spezial positionData
                 ssFile = "2G_GNSS_Places";
                 ssPath = "0524";
-                d = SelReadDriver(ssFile, ssPath, 362, ref sPath);
-                if (d >= 0)
+                d = ReadDriverFile(ssFile, ssPath, 362, ref sPath);
+                if (d > 0)
                 {
                     a = 128;
                     d = SetFile(ssPath, ref a, ref sFile, ref sPath);

@@ -411,7 +411,7 @@ namespace GARTENIA
 
                         iSecSize = 300;
 
-                        iRet = ReadFileSep(iSteps * iStepSize, ref iStepSizeFlag, ref bInfo, ref iSecSize, ref sSW1, ref sMeldung);
+                        iRet = ReadFileSep(iSteps * iStepSize + iOffsetEX, ref iStepSizeFlag, ref bInfo, ref iSecSize, ref sSW1, ref sMeldung);
                         if (iRet >= 0)
                         {
                             for (int iTmpInfo = 0; iTmpInfo < iSecSize; iTmpInfo++)
