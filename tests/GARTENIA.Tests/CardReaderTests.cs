@@ -70,20 +70,26 @@ namespace GARTENIA.Tests
             Assert.Equal(image, File.ReadAllBytes(Directory.GetFiles(dir, "WC_Werkstatt_Schmidt_Anna_*.ddd").Single()));
         }
 
+        // Reads a generation-2 card of cardType with "Gen 2" chosen; the one .ddd named like pattern holds the card level and gen2 whole.
+        static void ReadGen2Alone_SavesCardLevelAndGeneration2(int cardType, byte[] gen2, string pattern)
+        {
+            byte[] cardLevel = Join(CardLevel, Record(0x0006, 2, Data(3, 9)));
+            string dir = NewDir();
+            UseCard(Join(cardLevel, Record(0x0501, 0, AppId(cardType, 10)), gen2));
+            frmCardReader form = Open(dir);
+            ((RadioButton)form.Controls.Find("RBGen2", true)[0]).Checked = true;
+            form.RunThread();
+
+            Assert.Equal(Join(cardLevel, gen2), File.ReadAllBytes(Directory.GetFiles(dir, pattern).Single()));
+        }
+
         [Fact]
         public void WorkshopCardGen2_ReadAsGen2Alone_NamesFirmAndHolderAndReadsWholeFiles()
         {
             byte[] gen2 = Join(Record(0x0501, 2, AppId(2, 17)), Record(0x0501, 3, Data(64, 3)),
                 Record(0x0520, 2, Identification(211, "Werkstatt", "Hauptstr 1", "Schmidt", "Anna")), Record(0x0520, 3, Data(64, 4)),
                 Record(0x0524, 2, Data(362, 5)), Record(0x0524, 3, Data(64, 6)));
-            string dir = NewDir();
-            UseCard(Join(CardLevel, Record(0x0006, 2, Data(3, 9)), Record(0x0501, 0, AppId(2, 11)), gen2));
-            frmCardReader form = Open(dir);
-            ((RadioButton)form.Controls.Find("RBGen2", true)[0]).Checked = true;
-            form.RunThread();
-
-            Assert.Equal(Join(CardLevel, Record(0x0006, 2, Data(3, 9)), gen2),
-                File.ReadAllBytes(Directory.GetFiles(dir, "WC_Werkstatt_Schmidt_Anna_*.ddd").Single()));
+            ReadGen2Alone_SavesCardLevelAndGeneration2(2, gen2, "WC_Werkstatt_Schmidt_Anna_*.ddd");
         }
 
         [Fact]
@@ -92,14 +98,7 @@ namespace GARTENIA.Tests
             byte[] gen2 = Join(Record(0x0501, 2, AppId(4, 5)), Record(0x0501, 3, Data(64, 3)),
                 Record(0x0520, 2, Identification(139, "Spedition")), Record(0x0520, 3, Data(64, 4)),
                 Record(0x050D, 2, Data(100, 5)), Record(0x050D, 3, Data(64, 6)));
-            string dir = NewDir();
-            UseCard(Join(CardLevel, Record(0x0006, 2, Data(3, 9)), Record(0x0501, 0, AppId(4, 5)), gen2));
-            frmCardReader form = Open(dir);
-            ((RadioButton)form.Controls.Find("RBGen2", true)[0]).Checked = true;
-            form.RunThread();
-
-            Assert.Equal(Join(CardLevel, Record(0x0006, 2, Data(3, 9)), gen2),
-                File.ReadAllBytes(Directory.GetFiles(dir, "C_CompanyCard_*.ddd").Single()));
+            ReadGen2Alone_SavesCardLevelAndGeneration2(4, gen2, "C_CompanyCard_*.ddd");
         }
 
         [Fact]
