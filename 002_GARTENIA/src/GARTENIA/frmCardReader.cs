@@ -546,6 +546,7 @@ namespace GARTENIA
         /// <param name="e"></param>
         private void ButStratReader_Click(object sender, EventArgs e)
 		{
+			bStartRun = true;
 			if (bTh_Run)
 			{
 				bTh_Run = false;
@@ -565,7 +566,6 @@ namespace GARTENIA
 					CardTH.Start();
 				}
 			}
-			bStartRun = true;
 			timRefMy.Enabled = true;
         }
 
