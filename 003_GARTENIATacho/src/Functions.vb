@@ -213,7 +213,7 @@ Public Module Functions
         For i As Integer = 0 To Buffer.Length - 1
             Dim cElement As Char
             Select Case Buffer(i)
-                Case &H20 To &H7E, &HA0, &HA7, &HA9, &HAB, &HAD, &HB0, &HB1, &HB6, &HB7, &HBB, &HC0 To &HC2, &HC4, &HC6 To &HCF, &HD2 To &HD4, &HD6, &HD9 To &HDC, &HDF To &HE2, &HE4, &HE6 To &HEF, &HF2 To &HF4, &HF6, &HF9 To &HFC, &HFF : cElement = Chr(Buffer(i))
+                Case &H20 To &H7E, &HA0, &HA7, &HA9, &HAB, &HAD, &HB0, &HB1, &HB6, &HB7, &HBB, &HC0 To &HC2, &HC4, &HC6 To &HCF, &HD2 To &HD4, &HD6, &HD9 To &HDC, &HDF To &HE2, &HE4, &HE6 To &HEF, &HF2 To &HF4, &HF6, &HF9 To &HFC, &HFF : cElement = ChrW(Buffer(i))
                 Case &HA1 : cElement = "Ą"c
                 Case &HA2 : cElement = "ą"c
                 Case &HA3 : cElement = "Ł"c
@@ -275,7 +275,7 @@ Public Module Functions
                 Dim cElement As Byte
                 ' AscW reads one UTF-16 unit, so each half of a surrogate pair falls to "?".
                 Select Case AscW(Buffer.Substring(i, 1))
-                    Case &H20 To &H7E, &HA0, &HA7, &HA9, &HAB, &HAD, &HB0, &HB1, &HB6, &HB7, &HBB, &HC0 To &HC2, &HC4, &HC6 To &HCF, &HD2 To &HD4, &HD6, &HD9 To &HDC, &HDF To &HE2, &HE4, &HE6 To &HEF, &HF2 To &HF4, &HF6, &HF9 To &HFC, &HFF : cElement = Asc(Buffer.Substring(i, 1))
+                    Case &H20 To &H7E, &HA0, &HA7, &HA9, &HAB, &HAD, &HB0, &HB1, &HB6, &HB7, &HBB, &HC0 To &HC2, &HC4, &HC6 To &HCF, &HD2 To &HD4, &HD6, &HD9 To &HDC, &HDF To &HE2, &HE4, &HE6 To &HEF, &HF2 To &HF4, &HF6, &HF9 To &HFC, &HFF : cElement = AscW(Buffer.Substring(i, 1))
                     Case &H104 : cElement = &HA1
                     Case &H105 : cElement = &HA2
                     Case &H141 : cElement = &HA3

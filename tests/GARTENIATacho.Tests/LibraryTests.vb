@@ -30,6 +30,18 @@ Public Class FunctionsTests
     Assert.Equal(CByte(2), GetTachoCodePage("Łódź"))
   End Sub
 
+  <Fact>
+  Public Sub CodePage16_SharedLatin1BytesIgnoreTheSystemCodePage()
+    Dim tmpCulture = Threading.Thread.CurrentThread.CurrentCulture
+    Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("ru-RU")
+    Try
+      Assert.Equal("Müller", GetString(16, New Byte() {&H4D, &HFC, &H6C, &H6C, &H65, &H72}))
+      Assert.Equal(New Byte() {&H4D, &HFC, &H6C, &H6C, &H65, &H72}, GetBytes(16, "Müller"))
+    Finally
+      Threading.Thread.CurrentThread.CurrentCulture = tmpCulture
+    End Try
+  End Sub
+
 End Class
 
 Public Class TimeZoneInfoExTests
