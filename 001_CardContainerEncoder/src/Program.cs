@@ -28,7 +28,7 @@ namespace CardContainerEncoder
 
 
                         if (arguement == "/F=")
-                            filename = arg.Substring(3);
+                            filename = arg.Trim().Substring(3);
                     }
                 }
 
@@ -78,7 +78,7 @@ namespace CardContainerEncoder
 									break;
 							}
 
-							string fn = $"C_{cardHolderName}_{DateTime.Now.ToString("yyyy-MM-dd_HH-mm-ss")}.dlc";
+							string fn = $"C_{Functions.CleanFileName(cardHolderName)}_{DateTime.Now.ToString("yyyy-MM-dd_HH-mm-ss")}.dlc";
 							File.Move(sFilename, Path.Combine(Path.GetDirectoryName(sFilename), fn));
 
 							exitCode = 1;

@@ -17,16 +17,18 @@ namespace GARTENIA.Tests
             return process.ExitCode;
         }
 
-        [Fact]
-        public void Container_IsRenamedAfterTheHolder()
+        [Theory]
+        [InlineData("Mustermann", "Mustermann")]
+        [InlineData("Muster/mann", "Muster_mann")]
+        public void Container_IsRenamedAfterTheHolder(string surname, string inFileName)
         {
             string dir = NewDir();
             string file = Path.Combine(dir, "card.dlc");
             File.WriteAllBytes(file, Join(new byte[] { 0x76, 0x06 }, Record(0x0501, 0, AppId(1, 10)),
-                Record(0x0520, 0, Identification(143, "Mustermann", "Max"))));
+                Record(0x0520, 0, Identification(143, surname, "Max"))));
 
             Assert.Equal(1, Encode("/F=" + file));
-            Assert.Matches(@"C_Mustermann_Max_\d{4}-\d\d-\d\d_\d\d-\d\d-\d\d\.dlc$", Directory.GetFiles(dir).Single());
+            Assert.Matches(@"/C_" + inFileName + @"_Max_\d{4}-\d\d-\d\d_\d\d-\d\d-\d\d\.dlc$", Directory.GetFiles(dir).Single());
         }
 
         [Fact]
