@@ -43,6 +43,16 @@ namespace GARTENIA.Tests
         }
 
         [Fact]
+        public void DriverCardWithoutIdentification_NamesNoHolder()
+        {
+            // DriverCard without its two 0520 records, which begin at byte 589.
+            frmCardReader form = Read(DriverCard.Take(589).Concat(DriverCard.Skip(589 + 5 + 143 + 5 + 128)).ToArray(), NewDir());
+
+            Assert.DoesNotContain("Drivercard Nutzer:", string.Join("\n", form.strListUser));
+            Assert.Contains("New Dowload Datum: " + DateTime.Now.ToString("yyyy.MM.dd"), string.Join("\n", form.strListUser));
+        }
+
+        [Fact]
         public void DriverCardGen2_ReadAsGen1And2_HoldsBothGenerations()
         {
             byte[] image = Join(CardLevel, Record(0x0006, 2, Data(3, 9)),
@@ -137,6 +147,21 @@ namespace GARTENIA.Tests
         }
 
         [Fact]
+        public void NoCard_SecondClickStopsTheSearch()
+        {
+            Environment.SetEnvironmentVariable("SCARD_CARD", "");
+            frmCardReader form = Open(NewDir());
+            form.bStartRun = form.bTh_Run = false;
+            Button button = (Button)form.Controls.Find("ButStartReader", true)[0];
+            button.PerformClick();
+            for (int i = 0; i < 100 && !form.bTh_isRun; i++) System.Threading.Thread.Sleep(100);
+            button.PerformClick();
+            for (int i = 0; i < 150 && form.bTh_isRun; i++) System.Threading.Thread.Sleep(100);
+
+            Assert.False(form.bTh_isRun);
+        }
+
+        [Fact]
         public void DddAlone_LeavesOnlyTheDdd()
         {
             string dir = NewDir();
@@ -167,8 +192,10 @@ namespace GARTENIA.Tests
             byte[] activity = Data(500, 7);
             form.ReadDriverActivity();
             Assert.Equal(activity.Take(484), form.CardDataList.Last().pByteBuffer.Take(484));
-            form.SelReadDriverBig("Driver_Activity_Data", "0504", 100, 350, 120, ref sMeldung);
-            Assert.Equal(activity.Skip(100).Take(350), form.CardDataList.Last().pByteBuffer.Take(350));
+            form.SelReadDriverBig("Driver_Activity_Data", "0504", 100, 400, 120, ref sMeldung);
+            Assert.Equal(activity.Skip(100), form.CardDataList.Last().pByteBuffer);
+            Assert.Equal(1, form.MakeSigGSNNPalces("0504"));
+            Assert.Equal(0, form.MakeSigGSNNPalces("050E"));
         }
 
         [Fact]

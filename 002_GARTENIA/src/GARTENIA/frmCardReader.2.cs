@@ -589,7 +589,7 @@ namespace GARTENIA
                 catch (Exception ex)
                 {
                     sMeldung = ex.Message;
-                    sMeldung = "";
+                    strListUser.Insert(0, sMeldung);
                 }
                 strListUser.Insert(0, output[0].ToString());
                 strListUser.Insert(0, output[1].ToString());
@@ -909,6 +909,7 @@ namespace GARTENIA
                 for (Int32 i = 0; i <= 9; i++)
                 {
                     MemSetBuffer(ref bRead, 0, 2000);
+                    iRetLen = 2000;
                     try
                     {
                         PCSReader.SCard.Transmit(bSend, iSendLen, bRead, ref iRetLen);
@@ -932,7 +933,8 @@ namespace GARTENIA
                     else
                     {
 
-                        sRetCodeHex = bRead[iRetLen - 2].ToString("X2") + " " + bRead[iRetLen - 1].ToString("X2");
+                        if (iRetLen >= 2)
+                            sRetCodeHex = bRead[iRetLen - 2].ToString("X2") + " " + bRead[iRetLen - 1].ToString("X2");
                         break;
                     }
                 }
@@ -959,16 +961,20 @@ namespace GARTENIA
                     }
                     bSend[5] = 0x00;
                     iSendLen = 5;
+                    byte[] bHash = { 0x80, 0x2A, 0x90, 0x00 };
+                    bool bSigCmd2Haken = false;
 
                     while (true)
                     {
                         ReturnCode = SetFile(sFileIDHex, ref iRet, ref sRetCodeHex, ref sMeldung);
+                        bSigFirstHaken = false;
                         for (Int32 i = 0; i <= 9; i++)
                         {
                             MemSetBuffer(ref bRead, 0, 2000);
+                            iRetLen = 2000;
                             try
                             {
-                                PCSReader.SCard.Transmit(bSend, iSendLen, bRead, ref iRetLen);
+                                PCSReader.SCard.Transmit(bHash, 4, bRead, ref iRetLen);
                             }
                             catch (Exception ex)
                             {
@@ -988,7 +994,8 @@ namespace GARTENIA
                             }
                             else
                             {
-                                sRetCodeHex = bRead[iRetLen - 2].ToString("X2") + " " + bRead[iRetLen - 1].ToString("X2");
+                                if (iRetLen >= 2)
+                                    sRetCodeHex = bRead[iRetLen - 2].ToString("X2") + " " + bRead[iRetLen - 1].ToString("X2");
                                 break;
                             }
                         }
@@ -997,6 +1004,7 @@ namespace GARTENIA
                             break;
                         }
                         MemSetBuffer(ref bRead, 0, 2000);
+                        iRetLen = 2000;
                         try
                         {
                             PCSReader.SCard.Transmit(bSend, iSendLen, bRead, ref iRetLen);
@@ -1009,13 +1017,13 @@ namespace GARTENIA
                         if ((iRetLen >= 2) && (bRead[iRetLen - 2] == (byte)(0x90)) && (bRead[iRetLen - 1] == 0))
                         {
                             sRetCodeHex = bRead[iRetLen - 2].ToString("X2") + " " + bRead[iRetLen - 1].ToString("X2");
-                            bSigFirstHaken = true;
+                            bSigCmd2Haken = true;
                             break;
                         }
                         else if ((iRetLen >= 2) && (bRead[iRetLen - 2] == (byte)(0x00)) && (bRead[iRetLen - 1] == 0))
                         {
                             sRetCodeHex = bRead[iRetLen - 2].ToString("X2") + " " + bRead[iRetLen - 1].ToString("X2");
-                            bSigFirstHaken = true;
+                            bSigCmd2Haken = true;
                             break;
                         }
                         else if ((iRetLen >= 2) && (bRead[iRetLen - 2] == (byte)(0x67)) && (bRead[iRetLen - 1] == 0))
@@ -1032,12 +1040,13 @@ namespace GARTENIA
                         }
                         else
                         {
-                            sRetCodeHex = bRead[iRetLen - 2].ToString("X2") + " " + bRead[iRetLen - 1].ToString("X2");
+                            if (iRetLen >= 2)
+                                sRetCodeHex = bRead[iRetLen - 2].ToString("X2") + " " + bRead[iRetLen - 1].ToString("X2");
                             break;
                         }
                     }
 
-                    iRet = 1;
+                    iRet = bSigCmd2Haken ? 1 : 0;
                 }
             }
             MemSetBuffer(ref bSend, 0, 40);

@@ -27,14 +27,14 @@ namespace GARTENIA
 
             if (iReturnCode < 0)
             {
-                return funcReturn;
+                return iReturnCode;
             }
 
             int iOffset = 0;
             int iReadLenTmp = 4;
             iReturnCode = WriteFileSep(iGenaration, iOffset, ref iReadLenTmp, ref pByteBuffer, ref iReadLenTmp, ref sRetCodeHex, ref sMeldung);
 
-            return funcReturn;
+            return iReturnCode < 0 ? iReturnCode : funcReturn;
         }
 
         //Aktuelle Operation: 
@@ -159,6 +159,10 @@ namespace GARTENIA
             string EFName = "050E";
             int iLen = 2;
             iReturn = SetFile(EFName, ref iLen, ref sRetCodeHex, ref sMeldung);
+            if (iReturn < 0)
+            {
+                return -1;
+            }
 
             iLen = 0;
 
@@ -178,6 +182,10 @@ namespace GARTENIA
             iByteToSend = 9;
             //Update einer Bytesequenz
             iResult = ExeCommand(byteData, iByteToSend, ref sRetCodeHex, ref sMeldung);
+            if (iResult < 0)
+            {
+                return -1;
+            }
 
             //Geschriebenes Datum zuruecklesen
             iReadLen = 4;
@@ -220,7 +228,7 @@ namespace GARTENIA
                 MakeDTByByte4(byteDate, ref dt);
             }
 
-            sMeldung = "New Dowload Datum: " + dt.ToString("yyyy.MM.dd hh:mm:ss");
+            sMeldung = "New Dowload Datum: " + dt.ToString("yyyy.MM.dd HH:mm:ss");
             strListDebug.Insert(0, sMeldung);
             strListUser.Insert(0, sMeldung);
 
@@ -464,7 +472,7 @@ namespace GARTENIA
                 byte[] pByteBuffer = CardDataList[CardDataList.Count - 1].pByteBuffer;
                 MakeDTByByte4(pByteBuffer, ref dt);
 
-                sTmp = "Last Download: " + dt.ToString("yyyy.MM.dd hh:mm:ss");
+                sTmp = "Last Download: " + dt.ToString("yyyy.MM.dd HH:mm:ss");
 
                 strListDebug.Insert(0, sTmp);
                 strListUser.Insert(0, sTmp);

@@ -275,7 +275,7 @@ namespace GARTENIA
 				}
 				// Verzeichnis bis zum letzten Backslash, Rest ist der Dateiname
 				l = sParam.LastIndexOf("\\");
-				sRet = sParam.Substring(0, l);
+				sRet = l >= 0 ? sParam.Substring(0, l) : "";
 				if (Directory.Exists(sRet))
 				{
 					sWDir = sRet;
@@ -550,6 +550,7 @@ namespace GARTENIA
 			if (bTh_Run)
 			{
 				bTh_Run = false;
+				bStartRun = false;
 			}
 			else
 			{
@@ -1017,6 +1018,7 @@ namespace GARTENIA
 			}
 			sParam = Path.GetTempFileName();
 			string sPathsAll = Path.GetDirectoryName(sParam);
+			File.Delete(sParam);
 			FileStream fs = null;
 			strListUser.Insert(0, "Suche Kartenleser und Karte.");
 			strListDebug.Insert(0, "Suche Kartenleser und Karte.");

@@ -406,7 +406,7 @@ namespace GARTENIA
                 {
                     if (iModuloSize > 0)
                     {
-                        iStepSizeFlag = iStepSize;
+                        iStepSizeFlag = iModuloSize;
                         MemSetBuffer(ref bInfo, 0, 300);
 
                         iSecSize = 300;
@@ -418,7 +418,7 @@ namespace GARTENIA
                             {
                                 bTemp[iSteps * iStepSize + iTmpInfo] = bInfo[iTmpInfo];
                             }
-                            iByteCount += iSizeLimit;
+                            iByteCount += iSecSize;
                         }
                         else {
                             strListDebug.Insert(0, "Read " + sEFName + " not io : step: last");
@@ -432,7 +432,7 @@ namespace GARTENIA
             lMem.Clear();
             lMem.EFName = "EF_" + sEFName;
             lMem.iDDDIndex = int.Parse(sAdr, System.Globalization.NumberStyles.HexNumber);
-            lMem.uiSollSize = (UInt32)iStepSizeFlag;
+            lMem.uiSollSize = (UInt32)iSize;
             lMem.uiByteSize = (UInt32)0;
             lMem.pByteBuffer = new byte[iByteCount];
             MemSetBuffer(ref lMem.pByteBuffer, 0, iByteCount);
@@ -492,7 +492,7 @@ namespace GARTENIA
 
 
             }
-            else { strListDebug.Insert(0, "Read "+ sEFName+" not io :"); }
+            else { strListDebug.Insert(0, "Read "+ sEFName+" not io :"); iRekReturn = -1; }
             return iRekReturn;
         }
         public int Read_WorkshopCard()
