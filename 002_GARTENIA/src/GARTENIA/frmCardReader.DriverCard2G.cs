@@ -639,27 +639,9 @@ namespace GARTENIA
 			};
 
 		wr_end:
-			sDDDFile = this.sWorkPath + "\\C_" + ToDDDFileNamePart(this.sHolderSurName) + "_" + ToDDDFileNamePart(this.sHolderFirstName) + "_" + DTStart.ToString("yyyy-MM-dd_HH-mm-ss") + ".ddd";
+			sDDDFile = this.sWorkPath + "\\C_" + ToFileNamePart(this.sHolderSurName) + "_" + ToFileNamePart(this.sHolderFirstName) + "_" + DTStart.ToString("yyyy-MM-dd_HH-mm-ss") + ".ddd";
 			iIstWork = iSollWork;
 			return iReadRes;
-		}
-
-		private static String ToDDDFileNamePart(String sPart)
-		{
-			if (sPart == null)
-			{
-				return sPart;
-			}
-			char[] invalid = Path.GetInvalidFileNameChars();
-			char[] chars = sPart.ToCharArray();
-			for (int i = 0; i < chars.Length; i++)
-			{
-				if (Array.IndexOf(invalid, chars[i]) >= 0)
-				{
-					chars[i] = '_';
-				}
-			}
-			return new String(chars);
 		}
     }
 }

@@ -419,7 +419,7 @@ namespace GARTENIA
                     d = MakeSignatur(ssFile, ssPath, ref a_bHash, ref i_LenHash, ref sFile);
                 }
 
-                sDDDFile = sWorkPath + "\\WC_" + DddFileNamePart(sFirmName) + "_" + DddFileNamePart(sHolderSurName) + "_" + DddFileNamePart(sHolderFirstName) + "_" + DTStart.ToString("yyyy-MM-dd_HH-mm-ss") + ".ddd";
+                sDDDFile = sWorkPath + "\\WC_" + ToFileNamePart(sFirmName) + "_" + ToFileNamePart(sHolderSurName) + "_" + ToFileNamePart(sHolderFirstName) + "_" + DTStart.ToString("yyyy-MM-dd_HH-mm-ss") + ".ddd";
 
 
                 iIstWork = 9 * 30;
@@ -427,15 +427,6 @@ namespace GARTENIA
             }
 
             return a;
-        }
-
-        private static string DddFileNamePart(string sPart)
-        {
-            if (sPart == null)
-                return sPart;
-            foreach (char c in Path.GetInvalidFileNameChars())
-                sPart = sPart.Replace(c, '_');
-            return sPart;
         }
 
         #endregion

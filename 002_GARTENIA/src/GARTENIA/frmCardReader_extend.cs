@@ -731,18 +731,9 @@ namespace GARTENIA
             }// K
             iIstWork = 270;
 
-            sDDDFile = sWorkPath + "\\WC_" + GetFileNamePart(sFirmName) + "_" + GetFileNamePart(sHolderSurName) + "_" + GetFileNamePart(sHolderFirstName) + "_" + DTStart.ToString("yyyy-MM-dd_HH-mm-ss") + ".ddd";
+            sDDDFile = sWorkPath + "\\WC_" + ToFileNamePart(sFirmName) + "_" + ToFileNamePart(sHolderSurName) + "_" + ToFileNamePart(sHolderFirstName) + "_" + DTStart.ToString("yyyy-MM-dd_HH-mm-ss") + ".ddd";
             iIstWork = 270;
             return iRekReturn;
-        }
-
-        private static string GetFileNamePart(string sPart)
-        {
-            if (sPart == null) return "";
-            char[] cInvalid = System.IO.Path.GetInvalidFileNameChars();
-            System.Text.StringBuilder sb = new System.Text.StringBuilder(sPart.Length);
-            foreach (char c in sPart) sb.Append(Array.IndexOf(cInvalid, c) >= 0 ? '_' : c);
-            return sb.ToString();
         }
     }
 }
