@@ -24,10 +24,10 @@ namespace CardContainerEncoder
                         if (arg == null || arg.Trim().Length < 3)
                             continue;
 
-                        string arguement = arg.Trim().Substring(0, 3).ToUpper();
+                        string argument = arg.Trim().Substring(0, 3).ToUpper();
 
 
-                        if (arguement == "/F=")
+                        if (argument == "/F=")
                             filename = arg.Trim().Substring(3);
                     }
                 }

@@ -194,8 +194,8 @@ namespace GARTENIA.Tests
             Assert.Equal(activity.Take(484), form.CardDataList.Last().pByteBuffer.Take(484));
             form.SelReadDriverBig("Driver_Activity_Data", "0504", 100, 400, 120, ref sMeldung);
             Assert.Equal(activity.Skip(100), form.CardDataList.Last().pByteBuffer);
-            Assert.Equal(1, form.MakeSigGSNNPalces("0504"));
-            Assert.Equal(0, form.MakeSigGSNNPalces("050E"));
+            Assert.Equal(1, form.MakeSigGNSSPlaces("0504"));
+            Assert.Equal(0, form.MakeSigGNSSPlaces("050E"));
         }
 
         [Fact]

@@ -261,7 +261,7 @@ namespace GARTENIA
                     }
                     else
                     {
-                        SetRBonlieGen1 = true;
+                        SetRBOnlyGen1 = true;
                         Ret = Read_DriverCard();
                     }
                     break;
@@ -293,7 +293,7 @@ namespace GARTENIA
                     }
                     else
                     {
-                        SetRBonlieGen1 = true;
+                        SetRBOnlyGen1 = true;
                         Ret = Read_WorkshopCard();
                     }
                     break;
@@ -326,7 +326,7 @@ namespace GARTENIA
                     }
                     else
                     {
-                        SetRBonlieGen1 = true;
+                        SetRBOnlyGen1 = true;
                         Ret = Read_CompanyCard();
                     }
                     break;
@@ -358,7 +358,7 @@ namespace GARTENIA
                     }
                     else
                     {
-                        SetRBonlieGen1 = true;
+                        SetRBOnlyGen1 = true;
                         Ret = Read_ControlCard();
                     }
 
@@ -372,16 +372,16 @@ namespace GARTENIA
             iIstWork = 80;
             iSollWork = 100;
 
-            WrithLog("Stop_Reader", 0);
+            WriteLog("Stop_Reader", 0);
             if (bReaderActivateCard)
             {
                 Ret = Stop_Reader();
             }           
 
-            WrithLog("s Make_DDD", 0);
+            WriteLog("s Make_DDD", 0);
             Ret = Make_DDD();
             Thread.Sleep(2000);
-            WrithLog("e Make_DDD", 0);
+            WriteLog("e Make_DDD", 0);
             sMeldung = "";
             iIstWork = iSollWork;
             if (sDDDFile.Length > 0)
@@ -420,7 +420,7 @@ namespace GARTENIA
                         if (RB_DLC.Checked)
                         {
                             // nur DLC soll gespeichert werden löscht DDD
-                            WrithLog("Delete sDDDFile by nur DLC", 0);
+                            WriteLog("Delete sDDDFile by nur DLC", 0);
                             if (File.Exists(sDDDFile))
                             {
                                 File.Delete(sDDDFile);
@@ -444,7 +444,7 @@ namespace GARTENIA
                     strListUser.Insert(0, "DLC Datei:" + sFileName);
                 }
             }
-            WrithLog("Bitte Karte entnehmen.", 0);
+            WriteLog("Bitte Karte entnehmen.", 0);
             strListDebug.Insert(0, "");
             strListDebug.Insert(0, "Bitte Karte entnehmen.");
             strListDebug.Insert(0, "");
@@ -454,19 +454,19 @@ namespace GARTENIA
 
             iIstWork = 100;
             Thread.Sleep(500);
-            SetRBonlieGen1 = false;
-            WrithLog("File Work |" + sWorkPath + "|", 0);
-            WrithLog("File Save |" + sUserWorkPath + "|", 0);
+            SetRBOnlyGen1 = false;
+            WriteLog("File Work |" + sWorkPath + "|", 0);
+            WriteLog("File Save |" + sUserWorkPath + "|", 0);
             if (sWorkPath.Trim().ToUpper() != sUserWorkPath.Trim().ToUpper())
             {
-                WrithLog("sWorkPath != sUserWorkPath", 0);
-                WrithLog("File Work |" + sWorkPath.Trim().ToUpper() + "|", 0);
-                WrithLog("File Save |" + sUserWorkPath.Trim().ToUpper() + "|", 0);
+                WriteLog("sWorkPath != sUserWorkPath", 0);
+                WriteLog("File Work |" + sWorkPath.Trim().ToUpper() + "|", 0);
+                WriteLog("File Save |" + sUserWorkPath.Trim().ToUpper() + "|", 0);
                 string sTmp = "";
                 string sPath = "";
                 if (Directory.Exists(sWorkPath) && Directory.Exists(sUserWorkPath))
                 {
-                    WrithLog("Move ddd", 0);
+                    WriteLog("Move ddd", 0);
                     if (sDDDFile.Length > 0)
                     {
                         if (File.Exists(sDDDFile) == true)
@@ -474,21 +474,21 @@ namespace GARTENIA
                             try
                             {
                                 sPath = sUserWorkPath + "\\EU";
-                                WrithLog("Move ddd 1", 0);
+                                WriteLog("Move ddd 1", 0);
                                 if (Directory.Exists(sPath) == false)
                                 {
                                     Directory.CreateDirectory(sPath);
                                 }
-                                WrithLog("Move ddd 2", 0);
+                                WriteLog("Move ddd 2", 0);
                                 sTmp = sPath + "\\" + Path.GetFileName(sDDDFile);
-                                WrithLog("Move ddd 3", 0);
-                                WrithLog("Move ddd 4", 0);
+                                WriteLog("Move ddd 3", 0);
+                                WriteLog("Move ddd 4", 0);
                                 if (sDDDFile != sTmp)
                                 {
                                     if (File.Exists(sDDDFile))
                                     {
                                         File.Copy(sDDDFile, sTmp);
-                                        WrithLog("Move ddd 5", 0);
+                                        WriteLog("Move ddd 5", 0);
                                         if (File.Exists(sTmp))
                                         {
                                             if (File.Exists(sDDDFile))
@@ -496,20 +496,20 @@ namespace GARTENIA
                                                 File.Delete(sDDDFile);
                                             }
                                         }
-                                        WrithLog("Move ddd 6", 0);
+                                        WriteLog("Move ddd 6", 0);
                                         sDDDFile = sTmp;
-                                        WrithLog("Move ddd 7", 0);
+                                        WriteLog("Move ddd 7", 0);
                                     }
                                 }
                             }
                             catch (Exception ex)
                             {
-                                WrithLog("Move ddd catch \r\n" + ex.Message, 0);
+                                WriteLog("Move ddd catch \r\n" + ex.Message, 0);
                             }
                         }
                     }
-                    WrithLog("ENDE Move ddd", 0);
-                    WrithLog("Move dlc", 0);
+                    WriteLog("ENDE Move ddd", 0);
+                    WriteLog("Move dlc", 0);
                     if (sDLCFile.Length > 0)
                     {
                         if (File.Exists(sDLCFile) == true)
@@ -517,15 +517,15 @@ namespace GARTENIA
                             try
                             {
                                 sTmp = sUserWorkPath + "\\" + Path.GetFileName(sDLCFile);
-                                WrithLog("Move dlc 1", 0);
+                                WriteLog("Move dlc 1", 0);
 
-                                WrithLog("Move dlc 2", 0);
+                                WriteLog("Move dlc 2", 0);
                                 if (sDLCFile != sTmp)
                                 {
                                     if (File.Exists(sDLCFile))
                                     {
                                         File.Copy(sDLCFile, sTmp);
-                                        WrithLog("Move dlc 3", 0);
+                                        WriteLog("Move dlc 3", 0);
                                         if (File.Exists(sTmp))
                                         {
                                             if (File.Exists(sDLCFile))
@@ -533,25 +533,25 @@ namespace GARTENIA
                                                 File.Delete(sDLCFile);
                                             }
                                         }
-                                        WrithLog("Move dlc 4", 0);
+                                        WriteLog("Move dlc 4", 0);
                                         sDLCFile = sTmp;
-                                        WrithLog("Move dlc 5", 0);
+                                        WriteLog("Move dlc 5", 0);
                                     }
                                 }
                             }
                             catch (Exception ex)
                             {
-                                WrithLog("Move dlc catch \r\n" + ex.Message, 0);
+                                WriteLog("Move dlc catch \r\n" + ex.Message, 0);
                             }
                         }
                     }
-                    WrithLog("ENDE Move dlc", 0);
+                    WriteLog("ENDE Move dlc", 0);
                     sWorkPath = sUserWorkPath;
                 }
 
             }
-            WrithLog("Ende sWorkPath != sUserWorkPath", 0);
-            WrithLog("Wirte InfoOut.txt", 0);
+            WriteLog("Ende sWorkPath != sUserWorkPath", 0);
+            WriteLog("Wirte InfoOut.txt", 0);
             if (sParamFile.Length <= 0)
             {
                 sParamFile = "InfoOut.txt";
@@ -594,7 +594,7 @@ namespace GARTENIA
                 strListUser.Insert(0, output[0].ToString());
                 strListUser.Insert(0, output[1].ToString());
             }
-            WrithLog("Ende Wirte InfoOut.txt", 0);
+            WriteLog("Ende Wirte InfoOut.txt", 0);
 
             bStartRun = false;
             if ((bFoundA) || (bFoundF) || (bParamHidden))
@@ -602,17 +602,17 @@ namespace GARTENIA
                 if (bHaveParam)
                 {
                     strListDebug.Insert(0, sParamOut);
-                    WrithLog("Card Reader wird beendet.", 0);
+                    WriteLog("Card Reader wird beendet.", 0);
                     strListDebug.Insert(0, "Card Reader wird beendet.");
                     strListUser.Insert(0, "Card Reader wird beendet.");
                     Thread.Sleep(1000);
-                    WrithLog("Environment.Exit(0)", 0);
+                    WriteLog("Environment.Exit(0)", 0);
                     System.Environment.Exit(0);
                 }
             }
             strListDebug.Insert(0, "Bitte Card Reader beenden.");
             strListUser.Insert(0, "Bitte Card Reader beenden.");
-            WrithLog("Bitte Card Reader beenden.", 0);
+            WriteLog("Bitte Card Reader beenden.", 0);
 
             return Ret;
         }
@@ -882,7 +882,7 @@ namespace GARTENIA
             }
             return iRet;
         }
-        public Int32 MakeSigGSNNPalces(string sFileIDHex)
+        public Int32 MakeSigGNSSPlaces(string sFileIDHex)
         {
             Int32 ReturnCode = 0;
             Int32 iRet = 0;

@@ -36,7 +36,7 @@ namespace GARTENIA
         /// </summary>
         /// <param name="sText"></param>
         /// <param name="iNumber"></param>
-        public void WrithLog(string sText, int iNumber)
+        public void WriteLog(string sText, int iNumber)
         {
             Logging.WriteLog(sWorkPath + "\\CReader.log", Logging.Severity.Information, iNumber, sText);
         }

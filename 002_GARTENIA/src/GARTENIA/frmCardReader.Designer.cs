@@ -72,7 +72,7 @@ namespace GARTENIA
             this.ButStartReader.Size = new System.Drawing.Size(100, 25);
             this.ButStartReader.TabIndex = 3;
             this.ButStartReader.Text = "Starte Reader";
-            this.ButStartReader.Click += new System.EventHandler(this.ButStratReader_Click);
+            this.ButStartReader.Click += new System.EventHandler(this.ButStartReader_Click);
             // 
             // ButInfoClear
             // 
@@ -213,9 +213,9 @@ namespace GARTENIA
             this.Controls.Add(this.PACGen);
             this.Name = "frmCardReader";
             this.Text = "GARTENIA-Kartenleser G2";
-            this.Load += new System.EventHandler(this.Form1_Load);
-            this.Shown += new System.EventHandler(this.Form1_Shown);
-            this.Leave += new System.EventHandler(this.Form1_Leave);
+            this.Load += new System.EventHandler(this.frmCardReader_Load);
+            this.Shown += new System.EventHandler(this.frmCardReader_Shown);
+            this.Leave += new System.EventHandler(this.frmCardReader_Leave);
             this.PAFile.ResumeLayout(false);
             this.PACGen.ResumeLayout(false);
             this.ResumeLayout(false);

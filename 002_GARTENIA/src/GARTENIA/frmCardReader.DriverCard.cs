@@ -10,7 +10,7 @@ namespace GARTENIA
     {
         #region Signaturtest
 
-        public int WriteDriverFile(int iGenaration, string sEFName, string sAdr, int iSoll, ref string sMeldung)
+        public int WriteDriverFile(int iGeneration, string sEFName, string sAdr, int iSoll, ref string sMeldung)
         {
             int funcReturn = 0;
             int iReturnCode = 0;
@@ -32,7 +32,7 @@ namespace GARTENIA
 
             int iOffset = 0;
             int iReadLenTmp = 4;
-            iReturnCode = WriteFileSep(iGenaration, iOffset, ref iReadLenTmp, ref pByteBuffer, ref iReadLenTmp, ref sRetCodeHex, ref sMeldung);
+            iReturnCode = WriteFileSep(iGeneration, iOffset, ref iReadLenTmp, ref pByteBuffer, ref iReadLenTmp, ref sRetCodeHex, ref sMeldung);
 
             return iReturnCode < 0 ? iReturnCode : funcReturn;
         }

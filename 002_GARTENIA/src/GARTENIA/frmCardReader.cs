@@ -114,7 +114,7 @@ namespace GARTENIA
 
 		public bool bTest;
 
-		public bool SetRBonlieGen1;
+		public bool SetRBOnlyGen1;
 
 		private IContainer components = null;
 
@@ -181,7 +181,7 @@ namespace GARTENIA
 		/// </summary>
 		/// <param name="sender"></param>
 		/// <param name="e"></param>
-		private void Form1_Load(object sender, EventArgs e)
+		private void frmCardReader_Load(object sender, EventArgs e)
 		{
 			CardDataList = new List<stCardMemory>();
 			CardDataList.Clear();
@@ -211,7 +211,7 @@ namespace GARTENIA
 		/// </summary>
 		/// <param name="sender"></param>
 		/// <param name="e"></param>
-		private void Form1_Leave(object sender, EventArgs e)
+		private void frmCardReader_Leave(object sender, EventArgs e)
 		{
 			bTh_Run = false;
 			timRefMy.Enabled = false;
@@ -297,11 +297,11 @@ namespace GARTENIA
         /// </summary>
         /// <param name="sender"></param>
         /// <param name="e"></param>
-        private void Form1_Shown(object sender, EventArgs e)
+        private void frmCardReader_Shown(object sender, EventArgs e)
 		{
             Location = new Point(5, 5);
 
-            WrithLog("New Log", 1);
+            WriteLog("New Log", 1);
             strListDebug.Clear();
 			strListUser.Clear();
 			sAppPath = Path.GetDirectoryName(Application.ExecutablePath); //Ausgabe des Pfades wo die Exe liegt
@@ -439,7 +439,7 @@ namespace GARTENIA
 
 			if (bHaveParam)
 			{
-				ButStratReader_Click(this, new EventArgs());
+				ButStartReader_Click(this, new EventArgs());
 			}
 		}
 
@@ -544,7 +544,7 @@ namespace GARTENIA
         /// </summary>
         /// <param name="sender"></param>
         /// <param name="e"></param>
-        private void ButStratReader_Click(object sender, EventArgs e)
+        private void ButStartReader_Click(object sender, EventArgs e)
 		{
 			bStartRun = true;
 			if (bTh_Run)
@@ -605,7 +605,7 @@ namespace GARTENIA
         /// </summary>
 		public void SetRB()
 		{
-			if (SetRBonlieGen1)
+			if (SetRBOnlyGen1)
 			{
 				RBGen1.Checked = true;
 				RBGen2.Enabled = false;
@@ -994,9 +994,9 @@ namespace GARTENIA
         /// <summary>
         /// Startet Kartenkominikantion mit dem BB-Car Reader
         /// </summary>
-        /// <param name="dRunCartd"></param>
+        /// <param name="bReadCard"></param>
         /// <returns></returns>
-        public int Start_Reader(bool dRunCartd = true)
+        public int Start_Reader(bool bReadCard = true)
 		{
 			int iRet = 0;
 			timRefMy.Enabled = true;
@@ -1256,7 +1256,7 @@ namespace GARTENIA
 					strListDebug.Insert(0, "Card found on Reader an " + sITmp2);
 
                     DTStart = DateTime.Now;
-					if (dRunCartd)
+					if (bReadCard)
                     {
 						iRet = Read_Master();
 
