@@ -591,8 +591,8 @@ namespace GARTENIA
                     sMeldung = ex.Message;
                     strListUser.Insert(0, sMeldung);
                 }
-                strListUser.Insert(0, output[0].ToString());
-                strListUser.Insert(0, output[1].ToString());
+                strListUser.Insert(0, output[0]);
+                strListUser.Insert(0, output[1]);
             }
             WriteLog("Ende Wirte InfoOut.txt", 0);
 

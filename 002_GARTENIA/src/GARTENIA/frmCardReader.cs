@@ -189,9 +189,6 @@ namespace GARTENIA
 			strListDebug = new List<string>();
 			strListUser.Clear();
 			strListDebug.Clear();
-			strListUser.Insert(0, "Test1");
-			strListUser.Insert(0, "Test2");
-			strListUser.Clear();
 			WSCard = new WinSCard();
 			PCSReader = new PCSCReader();
 			TBDebugInfo.Text = "";
@@ -334,12 +331,12 @@ namespace GARTENIA
                     {
                         sParamOut += " ";
                     }
-                    sParamOut += sParameter.ToString();
+                    sParamOut += sParameter;
                 }
 
                 foreach (string sParameter in sParamList)
                 {
-                    sWert = sParameter.ToString();
+                    sWert = sParameter;
 
                     // Verzeichnis in dem alle Container liegen
                     if (sWert.IndexOf("/F:") >= 0)
@@ -432,9 +429,7 @@ namespace GARTENIA
             }
 
 			//Zuweisen der Eigenschaften
-			string sVerTMP = Application.ProductVersion.ToString();
-			string sOTitle = Text;
-			Text = sOTitle + " [" + sVerTMP + "]";
+			Text = Text + " [" + Application.ProductVersion + "]";
 
 
 			if (bHaveParam)
@@ -654,7 +649,6 @@ namespace GARTENIA
 			DTEnde = DateTime.Now;
 			oParent.iSollWork = 200u;
 			oParent.iIstWork = 0u;
-			string str4 = "";
 			while (bTh_Run)
 			{
 				if (oParent == null)
@@ -666,11 +660,6 @@ namespace GARTENIA
 				oParent.strListUser.Insert(0, "Containerverzeichnis ist: " + sWorkPath);
 				err = oParent.Start_Reader();
 				oParent.strListDebug.Insert(0, "Antw CardRead:" + err.ToString());
-				if (err >= 0)
-				{
-					err = 5;
-					err = 0;
-				}
 				break;
 			}
 			bTh_isRun = false;
@@ -680,10 +669,6 @@ namespace GARTENIA
 			DTEnde = DateTime.Now;
 			DateTime dtDiff = new DateTime(DTEnde.Ticks - DTStart.Ticks);
 			oParent.strListDebug.Insert(0, "Worktime:" + dtDiff.ToString("HH.mm.ss") + "," + dtDiff.Millisecond.ToString("000"));
-			if (str4.Length > 0)
-			{
-				str4 = "";
-			}
 			Stop_Reader();
 			iIstWork = iSollWork;
         }
@@ -1001,14 +986,14 @@ namespace GARTENIA
 			int iRet = 0;
 			timRefMy.Enabled = true;
 			string sParam = "";
-			string sBlist = "";
+			string sReaderName = "";
 			string sITmp = "";
-			string sITmp2 = "";
-			string sITmp3 = "";
-			string sBTmp = "";
-            sITmp3 = sAppPath + "\\CardReaderTool.exe";
+			string sCardReader = "";
+			string sToolPath = "";
+			string sListFile = "";
+            sToolPath = sAppPath + "\\CardReaderTool.exe";
             // Hilfsprogramm ermittelt die angeschlossenen Kartenleser und ob eine Karte steckt
-            if (!File.Exists(sITmp3))
+            if (!File.Exists(sToolPath))
 			{
 				bStartRun = false;
 				strListUser.Insert(0, "CardReaderTool not found!");
@@ -1017,26 +1002,26 @@ namespace GARTENIA
 				return iRet;
 			}
 			sParam = Path.GetTempFileName();
-			string sPathsAll = Path.GetDirectoryName(sParam);
+			string sTempDir = Path.GetDirectoryName(sParam);
 			File.Delete(sParam);
 			FileStream fs = null;
 			strListUser.Insert(0, "Suche Kartenleser und Karte.");
 			strListDebug.Insert(0, "Suche Kartenleser und Karte.");
 			while (bStartRun)
 			{
-				sBTmp = sPathsAll + "\\Out_CRC.lis";
-				if (File.Exists(sBTmp))
+				sListFile = sTempDir + "\\Out_CRC.lis";
+				if (File.Exists(sListFile))
 				{
-					File.Delete(sBTmp);
+					File.Delete(sListFile);
 				}
-				Process pTTT = null;
+				Process pTool = null;
 				ProcessStartInfo sInfo = new ProcessStartInfo();
-				sInfo.FileName = sITmp3;
-				sInfo.Arguments = " \"" + sBTmp + "\"";
-				pTTT = Process.Start(sInfo);
-				if (pTTT != null)
+				sInfo.FileName = sToolPath;
+				sInfo.Arguments = " \"" + sListFile + "\"";
+				pTool = Process.Start(sInfo);
+				if (pTool != null)
 				{
-					pTTT.WaitForExit();
+					pTool.WaitForExit();
 					Thread.Sleep(500);
 				}
 				else
@@ -1048,14 +1033,14 @@ namespace GARTENIA
 					return iRet;
 				}
 				sParam = "Tool ist Return";
-				bool bTTT = false;
+				bool bListRead = false;
 				bool bExit = false;
 				int j = 0;
 				int l = 0;
-				sITmp2 = "";
+				sCardReader = "";
 				while (bStartRun)
 				{
-					if (!File.Exists(sBTmp))
+					if (!File.Exists(sListFile))
 					{
 						break;
 					}
@@ -1066,7 +1051,7 @@ namespace GARTENIA
 					{
 						b[a] = 0;
 					}
-					fs = File.OpenRead(sBTmp);
+					fs = File.OpenRead(sListFile);
 					int tl = fs.Read(b, 0, 1024);
 					if (fs != null)
 					{
@@ -1082,37 +1067,37 @@ namespace GARTENIA
 						break;
 					}
 					sParam = "Tool Read IO";
-					if (File.Exists(sBTmp))
+					if (File.Exists(sListFile))
 					{
-						File.Delete(sBTmp);
+						File.Delete(sListFile);
 					}
-					string[] arrDir = sITmp.Split('|');
-					if (arrDir.Length < 2)
+					string[] arrParts = sITmp.Split('|');
+					if (arrParts.Length < 2)
 					{
 						break;
 					}
-					bTTT = true;
+					bListRead = true;
 					j = 0;
-					string[] arrDir2 = arrDir[0].Split(';');
-					j = arrDir2.Length;
+					string[] arrReaders = arrParts[0].Split(';');
+					j = arrReaders.Length;
 					if (j <= 0)
 					{
 						break;
 					}
-					sBlist = arrDir2[0].ToString();
-					if (sBlist.Length <= 0)
+					sReaderName = arrReaders[0];
+					if (sReaderName.Length <= 0)
 					{
 						j = 0;
 						break;
 					}
 					l = 0;
-					string[] arrDir3 = arrDir[1].Split(';');
-					l = arrDir3.Length;
+					string[] arrCards = arrParts[1].Split(';');
+					l = arrCards.Length;
 					if (l <= 0)
 					{
 						break;
 					}
-					sParam = arrDir3[0].ToString();
+					sParam = arrCards[0];
 					if (sParam.Length <= 0)
 					{
 						l = 0;
@@ -1122,7 +1107,7 @@ namespace GARTENIA
 					{
 						break;
 					}
-					sBlist = "";
+					sReaderName = "";
 					if (l != j)
 					{
 						bExit = true;
@@ -1131,12 +1116,12 @@ namespace GARTENIA
 					int i = 0;
 					for (; i < j; i++)
 					{
-						sBlist = arrDir2[i].ToString();
-						if (sBlist.IndexOf("OMNIKEY") >= 0 || sBlist.IndexOf("Cherry SmartBoard") >= 0 || sBlist.IndexOf("XX44") >= 0 || sBlist.IndexOf("MeinReader") >= 0)
+						sReaderName = arrReaders[i];
+						if (sReaderName.IndexOf("OMNIKEY") >= 0 || sReaderName.IndexOf("Cherry SmartBoard") >= 0 || sReaderName.IndexOf("XX44") >= 0 || sReaderName.IndexOf("MeinReader") >= 0)
 						{
-							if (arrDir3[i].ToString() != "0")
+							if (arrCards[i] != "0")
 							{
-								sITmp2 = sBlist;
+								sCardReader = sReaderName;
 								break;
 							}
 						}
@@ -1148,50 +1133,50 @@ namespace GARTENIA
 					fs.Close();
 					fs = null;
 				}
-				if (File.Exists(sBTmp))
+				if (File.Exists(sListFile))
 				{
-					File.Delete(sBTmp);
+					File.Delete(sListFile);
 				}
-				string sMMM = "";
-				if (!bTTT)
+				string sError = "";
+				if (!bListRead)
 				{
-					sMMM = "CardReaderTool not read file!";
+					sError = "CardReaderTool not read file!";
 				}
 				if (bExit)
 				{
-					sMMM = "CardReaderTool Parameter Fehler!";
+					sError = "CardReaderTool Parameter Fehler!";
 				}
 				if (j <= 0)
 				{
-					sMMM = "No Cardreader found!";
+					sError = "No Cardreader found!";
 				}
-				if (sMMM.Length > 0)
+				if (sError.Length > 0)
 				{
-					strListUser.Insert(0, sMMM);
-					strListDebug.Insert(0, sMMM);
+					strListUser.Insert(0, sError);
+					strListDebug.Insert(0, sError);
 					bStartRun = false;
 					KillByBBCardReader();
 					return iRet;
 				}
-				if (sITmp2.Length > 0)
+				if (sCardReader.Length > 0)
 				{
 					break;
 				}
 			}
-			if (sITmp2.Length <= 0)
+			if (sCardReader.Length <= 0)
 			{
 				bStartRun = false;
 				KillByBBCardReader();
 				return iRet;
 			}
-			sITmp = "Karte gefunden an " + sITmp2;
+			sITmp = "Karte gefunden an " + sCardReader;
 			strListUser.Insert(0, sITmp);
 			strListDebug.Insert(0, sITmp);
 			sParam = "";
-			string[] arrDirout = WSCard.ListReaders();
+			string[] arrReaderList = WSCard.ListReaders();
 			sReader = "";
 			strListDebug.Insert(0, "Init Reader");
-			if (arrDirout.Length <= 0)
+			if (arrReaderList.Length <= 0)
 			{
 				strListUser.Insert(0, "Kein Kartenleser gefunden!");
 				strListDebug.Insert(0, "Reader not Found");
@@ -1202,26 +1187,25 @@ namespace GARTENIA
 			bReaderActivateCard = false;
 
 			Thread.Sleep(200);
-			int aa = 0;
 			StartBBCardReader();
 			for (int i = 0; i < WSCard.ReaderNames.Length; i++)
 			{
 				sITmp = WSCard.ReaderNames[i];
-				if (!(sITmp != sITmp2))
+				if (sITmp == sCardReader)
 				{
 					strListDebug.Insert(0, "Reader:" + sITmp);
 					strListUser.Insert(0, "Reader:" + sITmp);
 					try
 					{
                         // Hat eine Fahrerkarte gefunden
-                        PCSReader.Connect(sITmp2, SCARD_SCOPE.System);
+                        PCSReader.Connect(sCardReader, SCARD_SCOPE.System);
 						bReaderConnect = true;
 
 						PCSReader.ActivateCard(SCARD_SHARE_MODE.Exclusive, SCARD_PROTOCOL.Tx);
 
 						strListDebug.Insert(0, "Reader: " + sITmp + " Card found");
 						strListUser.Insert(0, "Reader: " + sITmp + " Card found");
-						sReader = sITmp2;
+						sReader = sCardReader;
 
 						bReaderActivateCard = true;
 
@@ -1253,7 +1237,7 @@ namespace GARTENIA
 				}
 				else
 				{
-					strListDebug.Insert(0, "Card found on Reader an " + sITmp2);
+					strListDebug.Insert(0, "Card found on Reader an " + sCardReader);
 
                     DTStart = DateTime.Now;
 					if (bReadCard)
@@ -1268,10 +1252,6 @@ namespace GARTENIA
 				}
 			}
 			iIstWork = 3u;
-			if (aa != 0)
-			{
-				aa = 0;
-			}
 			return iRet;
 		}
 
