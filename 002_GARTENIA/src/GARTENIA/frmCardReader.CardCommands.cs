@@ -226,7 +226,7 @@ namespace GARTENIA
                 strListDebug.Insert(0, "Read Application_Identification CardType");
                 Ret = ReadFileSep(0, ref iReadSize, ref bRead, ref iDataSize, ref sRet, ref sMeldung);
                 iIstWork = 14;
-                iCardType = (Int32)bRead[0];
+                iCardType = bRead[0];
             }
             iIstWork = 7;
             MakeWorkDir(sWorkPath);
@@ -655,7 +655,7 @@ namespace GARTENIA
                 ex.Message.ToString();
                 return iRet;
             }
-            if ((RetLen1 == 2) && (bRead[0] == (byte)(0x90)) && (bRead[1] == 0))
+            if ((RetLen1 == 2) && (bRead[0] == 0x90) && (bRead[1] == 0))
             {
                 sMeldung = "IO";
                 iCode1 = bRead[0];
@@ -718,7 +718,7 @@ namespace GARTENIA
                     sRetCodeHex = iCode1.ToString("X2") + " " + iCode2.ToString("X2");
                     break;
                 }
-                if ((iRetLen >= 2) && (bRead[0] == (byte)(0x90)) && (bRead[1] == 0))
+                if ((iRetLen >= 2) && (bRead[0] == 0x90) && (bRead[1] == 0))
                 {
                     iCode1 = bRead[iRetLen - 2];
                     iCode2 = bRead[iRetLen - 1];
@@ -726,7 +726,7 @@ namespace GARTENIA
                     bSigFirstHaken = true;
                     break;
                 }
-                else if ((iRetLen >= 2) && (bRead[0] == (byte)(0x00)) && (bRead[1] == 0))
+                else if ((iRetLen >= 2) && (bRead[0] == 0x00) && (bRead[1] == 0))
                 {
                 }
                 else
@@ -787,7 +787,7 @@ namespace GARTENIA
                         sRetCodeHex = iCode1.ToString("X2") + " " + iCode2.ToString("X2");
                         break;
                     }
-                    if ((iRetLen > 2) && (bRead[iRetLen - 2] == (byte)(0x90)) && (bRead[iRetLen - 1] == 0))
+                    if ((iRetLen > 2) && (bRead[iRetLen - 2] == 0x90) && (bRead[iRetLen - 1] == 0))
                     {
                         iCode1 = bRead[iRetLen - 2];
                         iCode2 = bRead[iRetLen - 1];
@@ -795,7 +795,7 @@ namespace GARTENIA
                         bSigCmd2Haken = true;
                         break;
                     }
-                    else if ((iRetLen >= 2) && (bRead[iRetLen - 2] == (byte)(0x00)) && (bRead[iRetLen - 1] == 0))
+                    else if ((iRetLen >= 2) && (bRead[iRetLen - 2] == 0x00) && (bRead[iRetLen - 1] == 0))
                     {
                         iCode1 = bRead[iRetLen - 2];
                         iCode2 = bRead[iRetLen - 1];
@@ -919,13 +919,13 @@ namespace GARTENIA
                         ex.Message.ToString();
                         break;
                     }
-                    if ((iRetLen >= 2) && (bRead[iRetLen - 2] == (byte)(0x90)) && (bRead[iRetLen - 1] == 0))
+                    if ((iRetLen >= 2) && (bRead[iRetLen - 2] == 0x90) && (bRead[iRetLen - 1] == 0))
                     {
                         sRetCodeHex = bRead[iRetLen - 2].ToString("X2") + " " + bRead[iRetLen - 1].ToString("X2");
                         bSigFirstHaken = true;
                         break;
                     }
-                    else if ((iRetLen >= 2) && (bRead[iRetLen - 2] == (byte)(0x00)) && (bRead[iRetLen - 1] == 0))
+                    else if ((iRetLen >= 2) && (bRead[iRetLen - 2] == 0x00) && (bRead[iRetLen - 1] == 0))
                     {
                         sRetCodeHex = bRead[iRetLen - 2].ToString("X2") + " " + bRead[iRetLen - 1].ToString("X2");
                         Thread.Sleep(50);
@@ -981,13 +981,13 @@ namespace GARTENIA
                                 ex.Message.ToString();
                                 break;
                             }
-                            if ((iRetLen >= 2) && (bRead[iRetLen - 2] == (byte)(0x90)) && (bRead[iRetLen - 1] == 0))
+                            if ((iRetLen >= 2) && (bRead[iRetLen - 2] == 0x90) && (bRead[iRetLen - 1] == 0))
                             {
                                 sRetCodeHex = bRead[iRetLen - 2].ToString("X2") + " " + bRead[iRetLen - 1].ToString("X2");
                                 bSigFirstHaken = true;
                                 break;
                             }
-                            else if ((iRetLen >= 2) && (bRead[iRetLen - 2] == (byte)(0x00)) && (bRead[iRetLen - 1] == 0))
+                            else if ((iRetLen >= 2) && (bRead[iRetLen - 2] == 0x00) && (bRead[iRetLen - 1] == 0))
                             {
                                 sRetCodeHex = bRead[iRetLen - 2].ToString("X2") + " " + bRead[iRetLen - 1].ToString("X2");
                                 Thread.Sleep(50);
@@ -1014,19 +1014,19 @@ namespace GARTENIA
                             ex.Message.ToString();
                             break;
                         }
-                        if ((iRetLen >= 2) && (bRead[iRetLen - 2] == (byte)(0x90)) && (bRead[iRetLen - 1] == 0))
+                        if ((iRetLen >= 2) && (bRead[iRetLen - 2] == 0x90) && (bRead[iRetLen - 1] == 0))
                         {
                             sRetCodeHex = bRead[iRetLen - 2].ToString("X2") + " " + bRead[iRetLen - 1].ToString("X2");
                             bSigCmd2Haken = true;
                             break;
                         }
-                        else if ((iRetLen >= 2) && (bRead[iRetLen - 2] == (byte)(0x00)) && (bRead[iRetLen - 1] == 0))
+                        else if ((iRetLen >= 2) && (bRead[iRetLen - 2] == 0x00) && (bRead[iRetLen - 1] == 0))
                         {
                             sRetCodeHex = bRead[iRetLen - 2].ToString("X2") + " " + bRead[iRetLen - 1].ToString("X2");
                             bSigCmd2Haken = true;
                             break;
                         }
-                        else if ((iRetLen >= 2) && (bRead[iRetLen - 2] == (byte)(0x67)) && (bRead[iRetLen - 1] == 0))
+                        else if ((iRetLen >= 2) && (bRead[iRetLen - 2] == 0x67) && (bRead[iRetLen - 1] == 0))
                         {
                             sRetCodeHex = bRead[iRetLen - 2].ToString("X2") + " " + bRead[iRetLen - 1].ToString("X2");
                             if (bSend[4] > 0)
@@ -1087,7 +1087,7 @@ namespace GARTENIA
                 sTmp = ex.Message;
                 return ReturnCode;
             }
-            if ((Len1 == 2) && (bRead[0] == (byte)(0x90)) && (bRead[1] == 0))
+            if ((Len1 == 2) && (bRead[0] == 0x90) && (bRead[1] == 0))
             {
                 sMeldung = "IO";
                 iByte = bRead[0];
@@ -1161,7 +1161,7 @@ namespace GARTENIA
                     uiTmp = uiTmp % (256 * 256);
                     pByteBuffer[2] = (byte)(uiTmp / 256);
                     uiTmp = uiTmp % (256);
-                    pByteBuffer[3] = (byte)((uiTmp) / 1);
+                    pByteBuffer[3] = (byte)uiTmp;
                     uiTmp = (uint)MakeDTByByte4(pByteBuffer, ref Dt2);
                     if (uiTmp != uiSeconds)
                     {

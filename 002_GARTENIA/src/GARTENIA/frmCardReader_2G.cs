@@ -340,13 +340,13 @@ namespace GARTENIA
                 {
                     if (CardDataList[y].EFName == DDDExportList[x].EFName)
                     {
-                        id = (int)y;
+                        id = y;
                     }
                 }
                 if (id != -1)
                 {
-                    Header(ref buffer, ref writepos, (int)CardDataList[id].iDDDIndex,
-                           (int)CardDataList[id].uiByteSize, DDDExportList[x].nSig);
+                    Header(ref buffer, ref writepos, CardDataList[id].iDDDIndex,
+                           CardDataList[id].uiByteSize, DDDExportList[x].nSig);
 
                     memcpy(ref buffer, (int)writepos, CardDataList[id].pByteBuffer,
                            0, (int)CardDataList[id].uiByteSize);

@@ -433,7 +433,7 @@ namespace GARTENIA
             lMem.EFName = "EF_" + sEFName;
             lMem.iDDDIndex = int.Parse(sAdr, System.Globalization.NumberStyles.HexNumber);
             lMem.uiSollSize = (UInt32)iSize;
-            lMem.uiByteSize = (UInt32)0;
+            lMem.uiByteSize = 0;
             lMem.pByteBuffer = new byte[iByteCount];
             MemSetBuffer(ref lMem.pByteBuffer, 0, iByteCount);
             if (bIOErr == false)
@@ -476,7 +476,7 @@ namespace GARTENIA
                 lMem.EFName = "EF_" + sEFName;
                 lMem.iDDDIndex = int.Parse(sAdr, System.Globalization.NumberStyles.HexNumber);
                 lMem.uiSollSize = (UInt32)iReadOffset;
-                lMem.uiByteSize = (UInt32)0;
+                lMem.uiByteSize = 0;
                 lMem.pByteBuffer = new byte[iReadOffset];
                 MemSetBuffer(ref lMem.pByteBuffer, 0, iReadOffset);
                 if (iRet > 0)
