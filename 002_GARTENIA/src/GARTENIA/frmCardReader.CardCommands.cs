@@ -10,6 +10,7 @@ namespace GARTENIA
     using System.Text;
     using System.Threading;
     using System.Windows.Forms;
+    using GARTENIA.Tacho;
 
     public partial class frmCardReader : Form
     {
@@ -233,7 +234,7 @@ namespace GARTENIA
             iSigType = 0;
             switch (iCardType)
             {
-                case 1:
+                case (int)Equipment.DriverCard:
                     sMeldung = "Drivercard";
                     if (b2G)
                     {
@@ -265,7 +266,7 @@ namespace GARTENIA
                         Ret = Read_DriverCard();
                     }
                     break;
-                case 2:
+                case (int)Equipment.WorkshopCard:
                     sMeldung = "Workshopcard";
                     if (b2G)
                     {
@@ -297,7 +298,7 @@ namespace GARTENIA
                         Ret = Read_WorkshopCard();
                     }
                     break;
-                case 4:
+                case (int)Equipment.CompanyCard:
                     sMeldung = "Companycard";
                     if (b2G)
                     {
@@ -330,7 +331,7 @@ namespace GARTENIA
                         Ret = Read_CompanyCard();
                     }
                     break;
-                case 3:
+                case (int)Equipment.ControlCard:
                     sMeldung = "Controlcard";
                     if (b2G)
                     {
@@ -698,7 +699,7 @@ namespace GARTENIA
                 Len1 = 4;
 
                 iRetLen = iSigLen;
-                if (iCardType == 2)
+                if (iCardType == (int)Equipment.WorkshopCard)
                 {
                     Len1 = 4;
                     iRetLen = 144;
@@ -771,7 +772,7 @@ namespace GARTENIA
                 for (i = 0; i <= 9; i++)
                 {
                     iRetLen = iSigLen;
-                    if (iCardType == 2)
+                    if (iCardType == (int)Equipment.WorkshopCard)
                     {
                         iRetLen = 144;
                     }
@@ -1068,14 +1069,9 @@ namespace GARTENIA
             bSend[3] = 0x0C;
             bSend[4] = 0x02;
             string sTmp = sFileIDHex.Replace(" ", "");
-            Int32 iFileID = 0;
-            iFileID = Int32.Parse(sTmp, System.Globalization.NumberStyles.HexNumber);
-            Int32 iByte = iFileID / 256;
-            byte byTmpLow = (byte)(iFileID % 256);
-            byte bFileIdHight = (byte)(iByte);
-            byte bFileIdLow = byTmpLow;
-            bSend[5] = bFileIdHight;
-            bSend[6] = bFileIdLow;
+            Int32 iFileID = Int32.Parse(sTmp, System.Globalization.NumberStyles.HexNumber);
+            bSend[5] = (byte)(iFileID / 256);
+            bSend[6] = (byte)(iFileID % 256);
             Int32 Len1 = 100;
             try
             {
@@ -1090,10 +1086,7 @@ namespace GARTENIA
             if ((Len1 == 2) && (bRead[0] == 0x90) && (bRead[1] == 0))
             {
                 sMeldung = "IO";
-                iByte = bRead[0];
-                byTmpLow = (byte)(bRead[1]);
-                bFileIdLow = byTmpLow;
-                sRetCodeHex = iByte.ToString("X2") + " " + bFileIdLow.ToString("X2");
+                sRetCodeHex = bRead[0].ToString("X2") + " " + bRead[1].ToString("X2");
                 ReturnCode = 1;
                 iRet = Len1;
             }
@@ -1101,10 +1094,7 @@ namespace GARTENIA
             {
                 sMeldung = "NOT IO";
                 ReturnCode = -1;
-                iByte = bRead[0];
-                byTmpLow = (byte)(bRead[1]);
-                bFileIdLow = byTmpLow;
-                sRetCodeHex = iByte.ToString("X2") + " " + bFileIdLow.ToString("X2");
+                sRetCodeHex = bRead[0].ToString("X2") + " " + bRead[1].ToString("X2");
                 iRet = Len1;
             }
 
@@ -1175,12 +1165,10 @@ namespace GARTENIA
         }
         public string ToHex(byte[] In_Buffer)
         {
-            string RetString = "";
             StringBuilder stb = new StringBuilder();
             foreach (byte b in In_Buffer)
                 stb.Append(b.ToString("X2"));
-            RetString = stb.ToString();
-            return RetString;
+            return stb.ToString();
         }
     }
 }

@@ -885,8 +885,7 @@ namespace GARTENIA
         /// <param name="sig"></param>
         private void Header(ref byte[] buf, ref ulong index, long id, long size, int sig)
 		{
-			ulong i = 0uL;
-			i = index;
+			ulong i = index;
 			buf[i] = (byte)((id & 0xFF00) / 256L);
 			i++;
 			buf[i] = (byte)(id & 0xFF);

@@ -325,7 +325,6 @@ namespace GARTENIA
                 m_GesamtBytes = m_GesamtBytes + 5;
                 m_GesamtBytes = (int)(m_GesamtBytes + CardDataList[x].uiSollSize);
             }
-            buffer = null;
             buffer = new byte[m_GesamtBytes + 1];
 
             //Speicher löschen
@@ -363,8 +362,7 @@ namespace GARTENIA
 
         private int MakeContainer(string sFileNameDDD, ref byte[] trep6daten, ulong trep6byteanz)
         {
-            int retc = 0;
-            retc = retc - 1;
+            int retc = -1;
             if (trep6byteanz == 0)
                 return retc;
             if (trep6daten == null)
@@ -379,13 +377,12 @@ namespace GARTENIA
                 if (File.Exists(sFileNameDDD))
                     return retc;
             }
-            FileStream fs = null;
-            fs = File.OpenWrite(sFileNameDDD);
+            FileStream fs = File.OpenWrite(sFileNameDDD);
             if (fs != null)
             {
                 retc = -2;
-                fs.WriteByte(0x76); // v
-                fs.WriteByte(0x06); // Tag
+                fs.WriteByte((byte)Tacho.Enumerations.DigitalTREP.ID);
+                fs.WriteByte((byte)Tacho.Enumerations.DigitalTREP.Card);
                 fs.Write(trep6daten, 0, (int)trep6byteanz);
                 fs.Close();
                 retc = 0;
