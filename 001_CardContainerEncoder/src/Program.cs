@@ -58,31 +58,28 @@ namespace CardContainerEncoder
                     {
 						string cardHolderName = "";
 
-						if (c.Card != null)
+						switch (c.Card.CardType.ToInt32())
 						{
-							switch (c.Card.CardType.ToInt32())
-							{
-								case (int)Equipment.DriverCard:
-									var dr_holder = c.Card.DriverCardIdentification.DriverCardHolderIdentification;
-									cardHolderName = dr_holder.CardHolderName.HolderSurename.ToString().Trim() + "_" + dr_holder.CardHolderName.HolderFirstNames.ToString().Trim();
-									break;
-								case (int)Equipment.WorkshopCard:
-									var ws_holder = c.Card.WorkshopCardIdentification.WorkshopCardHolderIdentification;
-									cardHolderName = ws_holder.CardHolderName.HolderSurename.ToString().Trim() + "_" + ws_holder.CardHolderName.HolderFirstNames.ToString().Trim();
-									break;
-								case (int)Equipment.CompanyCard:
-									cardHolderName = c.Card.CompanyCardIdentification.CompanyCardHolderIdentification.CompanyName.ToString().Trim();
-									break;
-								case (int)Equipment.ControlCard:
-									cardHolderName = c.Card.ControlCardIdentification.ControlCardHolderIdentification.ControlBodyName.ToString().Trim();
-									break;
-							}
-
-							string fn = $"C_{Functions.CleanFileName(cardHolderName)}_{DateTime.Now.ToString("yyyy-MM-dd_HH-mm-ss")}.dlc";
-							File.Move(sFilename, Path.Combine(Path.GetDirectoryName(sFilename), fn));
-
-							exitCode = 1;
+							case (int)Equipment.DriverCard:
+								var dr_holder = c.Card.DriverCardIdentification.DriverCardHolderIdentification;
+								cardHolderName = dr_holder.CardHolderName.HolderSurname.ToString().Trim() + "_" + dr_holder.CardHolderName.HolderFirstNames.ToString().Trim();
+								break;
+							case (int)Equipment.WorkshopCard:
+								var ws_holder = c.Card.WorkshopCardIdentification.WorkshopCardHolderIdentification;
+								cardHolderName = ws_holder.CardHolderName.HolderSurname.ToString().Trim() + "_" + ws_holder.CardHolderName.HolderFirstNames.ToString().Trim();
+								break;
+							case (int)Equipment.CompanyCard:
+								cardHolderName = c.Card.CompanyCardIdentification.CompanyCardHolderIdentification.CompanyName.ToString().Trim();
+								break;
+							case (int)Equipment.ControlCard:
+								cardHolderName = c.Card.ControlCardIdentification.ControlCardHolderIdentification.ControlBodyName.ToString().Trim();
+								break;
 						}
+
+						string fn = $"C_{Functions.CleanFileName(cardHolderName)}_{DateTime.Now.ToString("yyyy-MM-dd_HH-mm-ss")}.dlc";
+						File.Move(sFilename, Path.Combine(Path.GetDirectoryName(sFilename), fn));
+
+						exitCode = 1;
                     }
                 }
                 
@@ -100,7 +97,7 @@ namespace CardContainerEncoder
             try
             {
                 FileStream fs = new FileStream(Filename, FileMode.Open, FileAccess.Read, FileShare.Read);
-                byte[] Container = new byte[fs.Length - 1 + 1];
+                byte[] Container = new byte[fs.Length];
                 fs.Read(Container, 0, (int)(fs.Length));
                 fs.Close();
 

@@ -85,11 +85,11 @@ End Class
 
 Public Class HolderName
 
-  Public ReadOnly Property HolderSurename As Name
+  Public ReadOnly Property HolderSurname As Name
   Public ReadOnly Property HolderFirstNames As Name
 
   Public Sub New(ByVal Buffer() As Byte, ByVal Offset As Integer)
-    HolderSurename = New Name(Buffer, Offset)
+    HolderSurname = New Name(Buffer, Offset)
     HolderFirstNames = New Name(Buffer, Offset + 36)
   End Sub
 

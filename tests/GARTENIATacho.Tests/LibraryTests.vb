@@ -116,7 +116,7 @@ Public Class ContainerTests
     Dim tmpCard = CardContainer(1, 0, Identification(143, "Nowak", "Łucja")).Card
     Assert.Equal(Equipment.DriverCard, CType(tmpCard.CardType.ToInt32, Equipment))
     Dim tmpName = tmpCard.DriverCardIdentification.DriverCardHolderIdentification.CardHolderName
-    Assert.Equal("Nowak", tmpName.HolderSurename.ToString.Trim)
+    Assert.Equal("Nowak", tmpName.HolderSurname.ToString.Trim)
     Assert.Equal("Łucja", tmpName.HolderFirstNames.ToString.Trim)
   End Sub
 
@@ -124,7 +124,7 @@ Public Class ContainerTests
   Public Sub WorkshopCardGen2_HolderName()
     Dim tmpName = CardContainer(2, 2, Identification(211, "Werkstatt", "Hauptstr 1", "Schmidt", "Anna")).Card _
       .WorkshopCardIdentification.WorkshopCardHolderIdentification.CardHolderName
-    Assert.Equal("Schmidt", tmpName.HolderSurename.ToString.Trim)
+    Assert.Equal("Schmidt", tmpName.HolderSurname.ToString.Trim)
     Assert.Equal("Anna", tmpName.HolderFirstNames.ToString.Trim)
   End Sub
 
