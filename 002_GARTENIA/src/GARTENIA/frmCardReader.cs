@@ -620,14 +620,12 @@ namespace GARTENIA
 		private int ReadRegWithTacho()
 		{
 			int iError = 0;
-			string sFId = "";
 			string key = "HKEY_LOCAL_MACHINE\\SOFTWARE\\GARTENIA\\Tachograph";
 			string value = "ContainerPath";
             string _defaultPath = "C:\\GARTENIA\\Daten\\Container";
             try
             {
-                sFId = Registry.GetValue(key, value, _defaultPath).ToString();
-                sWorkPath = sFId; 
+                sWorkPath = Registry.GetValue(key, value, _defaultPath).ToString();
             }
             catch (Exception)
             {
@@ -812,7 +810,6 @@ namespace GARTENIA
 			int i = iBSize * 2 + 7;
 			byte[] bout = new byte[i];
 			MemSetBuffer(ref bout, 0, i);
-			int b1 = 0;
 			string ss = "";
 			bout[0] = (byte)sADR[0];
 			bout[1] = (byte)sADR[1];
@@ -821,15 +818,13 @@ namespace GARTENIA
 			bout[4] = 58;
 			for (int a = 0; a < iBSize; a++)
 			{
-				b1 = bytelist[a];
-				ss = b1.ToString("X2");
+				ss = bytelist[a].ToString("X2");
 				bout[a * 2 + 5] = (byte)ss[0];
 				bout[a * 2 + 6] = (byte)ss[1];
 			}
 			bout[i - 2] = 13;
 			bout[i - 1] = 10;
-			FileStream fs = null;
-			fs = File.Open(filename, FileMode.Append);
+			FileStream fs = File.Open(filename, FileMode.Append);
 			if (fs != null)
 			{
 				for (int a = 0; a < i; a++)
@@ -1274,12 +1269,9 @@ namespace GARTENIA
             buffer[2] = 2;
             buffer[3] = 12;
             buffer[4] = 2;
-            string sID2 = ss.Replace(" ", "");
-            int i = int.Parse(sID2, global::System.Globalization.NumberStyles.HexNumber);
-            int i1 = i / 256;
-            int i2 = i % 256;
-            buffer[5] = (byte)i1;
-            buffer[6] = (byte)i2;
+            int i = int.Parse(ss.Replace(" ", ""), global::System.Globalization.NumberStyles.HexNumber);
+            buffer[5] = (byte)(i / 256);
+            buffer[6] = (byte)(i % 256);
             int ir = 100;
             try
             {
