@@ -363,7 +363,7 @@ namespace GARTENIA
 
             byte[] byteBuffer = new byte[32768];
             MemSetBuffer(ref byteBuffer, 0, 32768);
-            string sSigBuffer = "";
+            string sRetCodeHex = "";
 
             //Holen der Signatur
             byte[] pSigBuffer = new byte[300];
@@ -385,7 +385,7 @@ namespace GARTENIA
                 iSigBufferLen = 300;
                 iSetMax = 2;
                 timSigStep.Enabled = true;
-                iResultTacho = MakeSignatur(sFile, "0501", ref pSigBuffer, ref iSigBufferLen, ref sSigBuffer);
+                iResultTacho = MakeSignatur(sFile, "0501", ref pSigBuffer, ref iSigBufferLen, ref sRetCodeHex);
                 timSigStep.Enabled = false;
             }
 
@@ -400,7 +400,7 @@ namespace GARTENIA
                 iSigBufferLen = 300;
                 iSetMax = 4;
                 timSigStep.Enabled = true;
-                iResultTacho = MakeSignatur(sFile, "c100", ref pSigBuffer, ref iSigBufferLen, ref sSigBuffer);
+                iResultTacho = MakeSignatur(sFile, "c100", ref pSigBuffer, ref iSigBufferLen, ref sRetCodeHex);
                 timSigStep.Enabled = false;
             }
 
@@ -414,7 +414,7 @@ namespace GARTENIA
                 iSigBufferLen = 300;
                 iSetMax = 6;
                 timSigStep.Enabled = true;
-                iResultTacho = MakeSignatur(sFile, "c108", ref pSigBuffer, ref iSigBufferLen, ref sSigBuffer);
+                iResultTacho = MakeSignatur(sFile, "c108", ref pSigBuffer, ref iSigBufferLen, ref sRetCodeHex);
                 timSigStep.Enabled = false;
             }
 
@@ -425,13 +425,13 @@ namespace GARTENIA
 
             if (iResultTacho >= 0)
             {
-                stCardMemory ttmp = CardDataList[CardDataList.Count - 1];
+                stCardMemory stIdentification = CardDataList[CardDataList.Count - 1];
                 sTmp = "";
                 for (int i = 66; i < (66 + 35); i++)
                 {
                     try
                     {
-                        sTmp = sTmp + (char)(ttmp.pByteBuffer[i]);
+                        sTmp = sTmp + (char)(stIdentification.pByteBuffer[i]);
                     }
                     catch { break; }
                 }
@@ -442,7 +442,7 @@ namespace GARTENIA
                 sTmp = "";
                 for (int i = 102; i < (102 + 35); i++)
                 {
-                    sTmp = sTmp + (char)(ttmp.pByteBuffer[i]);
+                    sTmp = sTmp + (char)(stIdentification.pByteBuffer[i]);
                 }
                 sHolderFirstName = sTmp.TrimStart().TrimEnd();
 
@@ -457,7 +457,7 @@ namespace GARTENIA
                 iSigBufferLen = 300;
                 iSetMax = 9;
                 timSigStep.Enabled = true;
-                iResultTacho = MakeSignatur(sFile, "0520", ref pSigBuffer, ref iSigBufferLen, ref sSigBuffer);
+                iResultTacho = MakeSignatur(sFile, "0520", ref pSigBuffer, ref iSigBufferLen, ref sRetCodeHex);
                 timSigStep.Enabled = false;
             }
 
@@ -480,7 +480,7 @@ namespace GARTENIA
 
                 MemSetBuffer(ref pSigBuffer, 0, 300);
                 iSigBufferLen = 300;
-                iResultTacho = MakeSignatur(sFile, "050E", ref pSigBuffer, ref iSigBufferLen, ref sSigBuffer);
+                iResultTacho = MakeSignatur(sFile, "050E", ref pSigBuffer, ref iSigBufferLen, ref sRetCodeHex);
             }
 
             iIstWork = 15 * 2;
@@ -493,7 +493,7 @@ namespace GARTENIA
                 iSigBufferLen = 300;
                 iSetMax = 12;
                 timSigStep.Enabled = true;
-                iResultTacho = MakeSignatur(sFile, "0521", ref pSigBuffer, ref iSigBufferLen, ref sSigBuffer);
+                iResultTacho = MakeSignatur(sFile, "0521", ref pSigBuffer, ref iSigBufferLen, ref sRetCodeHex);
                 timSigStep.Enabled = false;
             }
 
@@ -507,7 +507,7 @@ namespace GARTENIA
                 iSigBufferLen = 300;
                 iSetMax = 32;
                 timSigStep.Enabled = true;
-                iResultTacho = MakeSignatur(sFile, "0502", ref pSigBuffer, ref iSigBufferLen, ref sSigBuffer);
+                iResultTacho = MakeSignatur(sFile, "0502", ref pSigBuffer, ref iSigBufferLen, ref sRetCodeHex);
                 timSigStep.Enabled = false;
             }
 
@@ -521,7 +521,7 @@ namespace GARTENIA
                 iSigBufferLen = 300;
                 iSetMax = 48;
                 timSigStep.Enabled = true;
-                iResultTacho = MakeSignatur(sFile, "0503", ref pSigBuffer, ref iSigBufferLen, ref sSigBuffer);
+                iResultTacho = MakeSignatur(sFile, "0503", ref pSigBuffer, ref iSigBufferLen, ref sRetCodeHex);
                 timSigStep.Enabled = false;
             }
 
@@ -535,7 +535,7 @@ namespace GARTENIA
                 iSigBufferLen = 300;
                 iSetMax = 188;
                 timSigStep.Enabled = true;
-                iResultTacho = MakeSignatur(sFile, "0504", ref pSigBuffer, ref iSigBufferLen, ref sSigBuffer);
+                iResultTacho = MakeSignatur(sFile, "0504", ref pSigBuffer, ref iSigBufferLen, ref sRetCodeHex);
                 timSigStep.Enabled = false;
             }
 
@@ -549,7 +549,7 @@ namespace GARTENIA
                 iSigBufferLen = 300;
                 iSetMax = 248;
                 timSigStep.Enabled = true;
-                iResultTacho = MakeSignatur(sFile, "0505", ref pSigBuffer, ref iSigBufferLen, ref sSigBuffer);
+                iResultTacho = MakeSignatur(sFile, "0505", ref pSigBuffer, ref iSigBufferLen, ref sRetCodeHex);
                 timSigStep.Enabled = false;
             }
 
@@ -561,7 +561,7 @@ namespace GARTENIA
             {
                 MemSetBuffer(ref pSigBuffer, 0, 300);
                 iSigBufferLen = 300;
-                iResultTacho = MakeSignatur(sFile, "0506", ref pSigBuffer, ref iSigBufferLen, ref sSigBuffer);
+                iResultTacho = MakeSignatur(sFile, "0506", ref pSigBuffer, ref iSigBufferLen, ref sRetCodeHex);
             }
 
             iIstWork = 139 * 2;
@@ -574,7 +574,7 @@ namespace GARTENIA
                 iSigBufferLen = 300;
                 iSetMax = 270;
                 timSigStep.Enabled = true;
-                iResultTacho = MakeSignatur(sFile, "0507", ref pSigBuffer, ref iSigBufferLen, ref sSigBuffer);
+                iResultTacho = MakeSignatur(sFile, "0507", ref pSigBuffer, ref iSigBufferLen, ref sRetCodeHex);
                 timSigStep.Enabled = false;
             }
 
@@ -588,7 +588,7 @@ namespace GARTENIA
                 iSigBufferLen = 300;
                 iSetMax = 272;
                 timSigStep.Enabled = true;
-                iResultTacho = MakeSignatur(sFile, "0508", ref pSigBuffer, ref iSigBufferLen, ref sSigBuffer);
+                iResultTacho = MakeSignatur(sFile, "0508", ref pSigBuffer, ref iSigBufferLen, ref sRetCodeHex);
                 timSigStep.Enabled = false;
             }
 
@@ -602,17 +602,17 @@ namespace GARTENIA
                 iSigBufferLen = 300;
                 iSetMax = 282;
                 timSigStep.Enabled = true;
-                iResultTacho = MakeSignatur(sFile, "0522", ref pSigBuffer, ref iSigBufferLen, ref sSigBuffer);
+                iResultTacho = MakeSignatur(sFile, "0522", ref pSigBuffer, ref iSigBufferLen, ref sRetCodeHex);
                 timSigStep.Enabled = false;
             }
             iIstWork = 149 * 2;
 
             funcReturn = 100;
-            sSigBuffer = "00 00";
+            sRetCodeHex = "00 00";
             sMeldung = "";
             sFile = "2G_Card_Download";
             string sEF = "050E";
-            iResultTacho = SetFile(sEF, ref funcReturn, ref sSigBuffer, ref sMeldung);
+            iResultTacho = SetFile(sEF, ref funcReturn, ref sRetCodeHex, ref sMeldung);
 
             int iBuffeLen = 4;
             iResultTacho = WriteDriverFile(1, sFile, sEF, iBuffeLen, ref sMeldung); // 'Last Download
